@@ -282,7 +282,7 @@ Public Class ISHDBConnTools
     ''' und überträgt die Daten. 
     ''' Voraussetzung:
     '''     MDB-File muss nach Access 2000-Format angelegt sein (Sonst kein zugriff aus dem Provider möglch)
-    '''     Im Sdf werden nur die Namens der Tabellen übernommen, nicht deren Spaltennamen.
+    '''     Im Sdf werden die Tabellen mit ihren Spaltennamen, passenden Spaltentypen und Daten übernommen.
     ''' </summary>
     Public Shared Function convertMdbToSdf_Database(MdbFullFileName As String, SdfFullFileName As String, overwriteSdf As Boolean) As Exception
 
@@ -429,7 +429,13 @@ Public Class ISHDBConnTools
         getMdbTableNames = Nothing
 
         Try
-            Dim schemameta As DataTable = MdbConn.GetSchema
+            Dim schemameta As DataTable = MdbConn.GetSchema("Tables")
+
+            ' Nur Benutzertabellen übernehmen
+            RetTableNameCollection = New Collection
+            For Each schemaRow As DataRow In schemameta.Rows
+                If schemaRow("TABLE_TYPE").ToString = "TABLE" Then RetTableNameCollection.Add(schemaRow("TABLE_NAME").ToString)
+            Next
 
         Catch ex As Exception
             getMdbTableNames = ex
@@ -445,6 +451,25 @@ Public Class ISHDBConnTools
         copyTableStructure = Nothing
 
         Try
+            ' Spalten der MDB-Tabelle lesen
+            Dim MdbDt As New DataTable
+            Dim MdbAdapt As New OleDbDataAdapter("Select * From [" & TableName & "]", MdbConn)
+            MdbAdapt.FillSchema(MdbDt, SchemaType.Source)
+            MdbAdapt.Dispose()
+
+            ' Tabelle mit denselben Spalten in derselben Reihenfolge anlegen
+            Dim SqlStr As String = "Create Table [" & TableName & "] ("
+            For Each MdbCol As DataColumn In MdbDt.Columns
+                If MdbCol.Ordinal > 0 Then SqlStr &= ", "
+                SqlStr &= "[" & MdbCol.ColumnName & "] " & getSdfColumnType(MdbCol)
+            Next
+            SqlStr &= ")"
+
+            Dim sdfCmd As New SqlCeCommand
+            sdfCmd.CommandType = CommandType.Text
+            sdfCmd.CommandText = SqlStr
+            sdfCmd.Connection = SdfConn
+            sdfCmd.ExecuteNonQuery()
 
         Catch ex As Exception
             copyTableStructure = ex
@@ -462,12 +487,68 @@ Public Class ISHDBConnTools
         copyTableContent = Nothing
 
         Try
+            ' MDB-Tabelle in DataSet aufnehmen
+            Dim MdbDtSet As New DataSet
+            Dim MdbAdapt As New OleDbDataAdapter("Select * From [" & TableName & "]", MdbConn)
+            MdbAdapt.Fill(MdbDtSet, TableName)
+            MdbAdapt.Dispose()
+            Dim MdbDt As DataTable = MdbDtSet.Tables(TableName)
+
+            ' Ein Insert mit einem Parameter je Spalte
+            Dim ColNames As String = ""
+            Dim ParNames As String = ""
+            For Each MdbCol As DataColumn In MdbDt.Columns
+                If MdbCol.Ordinal > 0 Then
+                    ColNames &= ","
+                    ParNames &= ","
+                End If
+                ColNames &= "[" & MdbCol.ColumnName & "]"
+                ParNames &= "@p" & MdbCol.Ordinal
+            Next
+
+            Dim sdfCmd As New SqlCeCommand
+            sdfCmd.CommandType = CommandType.Text
+            sdfCmd.CommandText = "Insert into [" & TableName & "](" & ColNames & ") Values(" & ParNames & ")"
+            sdfCmd.Connection = SdfConn
+
+            ' Daten einfügen; DBNull bleibt NULL
+            For Each MdbRow As DataRow In MdbDt.Rows
+                sdfCmd.Parameters.Clear()
+                For Each MdbCol As DataColumn In MdbDt.Columns
+                    sdfCmd.Parameters.AddWithValue("@p" & MdbCol.Ordinal, MdbRow(MdbCol))
+                Next
+                sdfCmd.ExecuteNonQuery()
+            Next
 
         Catch ex As Exception
             copyTableContent = ex
 
         End Try
 
+    End Function
+
+    ''' <summary>
+    ''' Liefert den Sql-Server-Compact-Datentyp, der zum .NET-Typ einer MDB-Spalte passt
+    ''' </summary>
+    Private Shared Function getSdfColumnType(ByVal MdbCol As DataColumn) As String
+        Select Case MdbCol.DataType
+            Case GetType(String)
+                ' Text ohne Länge (z.B. Memo) wird ntext
+                If MdbCol.MaxLength > 0 AndAlso MdbCol.MaxLength <= 4000 Then Return "nvarchar(" & MdbCol.MaxLength & ")"
+                Return "ntext"
+            Case GetType(Int16) : Return "smallint"
+            Case GetType(Int32) : Return "int"
+            Case GetType(Int64) : Return "bigint"
+            Case GetType(Byte) : Return "tinyint"
+            Case GetType(Boolean) : Return "bit"
+            Case GetType(Double) : Return "float"
+            Case GetType(Single) : Return "real"
+            Case GetType(Decimal) : Return "numeric"
+            Case GetType(DateTime) : Return "datetime"
+            Case GetType(Guid) : Return "uniqueidentifier"
+            Case GetType(Byte()) : Return "image"
+            Case Else : Return "ntext"
+        End Select
     End Function
 
     ''' <summary>

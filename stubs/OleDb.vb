@@ -1,4 +1,4 @@
-' Stand-in for System.Data.OleDb with the Jet provider, which exist on Windows only. The file named
+' Stand-in for System.Data.OleDb with the Jet provider, which exists on Windows only. The file named
 ' by Data Source (an .mdb) is a SQLite database here, and System.Data.SQLite does the work.
 Imports System.Data.Common
 Imports System.Data.SQLite
@@ -6,30 +6,11 @@ Imports System.Data.SQLite
 Namespace System.Data.OleDb
 
     Public Class OleDbConnection
-        Implements IDisposable
-
-        Friend ReadOnly Connection As SQLiteConnection
+        Inherits Stubs.SQLiteFileConnection
 
         Public Sub New(ByVal ConnectionString As String)
-            Connection = New SQLiteConnection(SQLiteFile.ConnectionString(ConnectionString))
+            MyBase.New(ConnectionString)
         End Sub
-
-        ''' <summary>
-        ''' Fails for a missing file, as Jet does.
-        ''' </summary>
-        Public Sub Open()
-            Connection.Open()
-        End Sub
-
-        Public Sub Close()
-            Connection.Close()
-        End Sub
-
-        Public ReadOnly Property State As ConnectionState
-            Get
-                Return Connection.State
-            End Get
-        End Property
 
         ''' <summary>
         ''' "Tables" gives TABLE_NAME and TABLE_TYPE of each table; SQLite's "table" for a user
@@ -44,10 +25,6 @@ Namespace System.Data.OleDb
             End If
             Return Schema
         End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Connection.Dispose()
-        End Sub
 
     End Class
 

@@ -18,7 +18,7 @@ Namespace System.Data.SqlServerCe
         ''' Makes the empty database file; fails when it exists.
         ''' </summary>
         Public Sub CreateDatabase()
-            Dim FileName As String = SQLiteFile.DataSource(pConnectionString)
+            Dim FileName As String = Stubs.SQLiteFileConnection.DataSource(pConnectionString)
             If File.Exists(FileName) Then Throw New IOException("The database file '" & FileName & "' already exists.")
             SQLiteConnection.CreateFile(FileName)
         End Sub
@@ -26,33 +26,10 @@ Namespace System.Data.SqlServerCe
     End Class
 
     Public Class SqlCeConnection
-        Implements IDisposable
-
-        Friend ReadOnly Connection As SQLiteConnection
+        Inherits Stubs.SQLiteFileConnection
 
         Public Sub New(ByVal ConnectionString As String)
-            Connection = New SQLiteConnection(SQLiteFile.ConnectionString(ConnectionString))
-        End Sub
-
-        ''' <summary>
-        ''' Fails when the database file is missing.
-        ''' </summary>
-        Public Sub Open()
-            Connection.Open()
-        End Sub
-
-        Public Sub Close()
-            Connection.Close()
-        End Sub
-
-        Public ReadOnly Property State As ConnectionState
-            Get
-                Return Connection.State
-            End Get
-        End Property
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Connection.Dispose()
+            MyBase.New(ConnectionString)
         End Sub
 
     End Class

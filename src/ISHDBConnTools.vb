@@ -394,8 +394,7 @@ Public Class ISHDBConnTools
             SdfConn.Close()
 
         Catch ex As Exception
-            ' Errors are shown to the user here and are not returned to the caller.
-            MsgBox(ex.Message, MsgBoxStyle.Exclamation)
+            convertMdbToSdf_Table = ex
 
         Finally
             ' Sdf-Verbindung schließen
@@ -571,17 +570,19 @@ Public Class ISHDBConnTools
         End If
 
         If getSdfConnection Is Nothing Then
+            Dim SdfConn As SqlCeConnection = Nothing
             Try
                 ' Sdf-Datei 'mit evtl. neuer DB neu anlegen
                 Dim strConn As String = "Data Source = " & SdfFullFileName & ";File Mode=Shared Read;Persist Security Info=False"
                 ' CreateDatabase fails when the file already exists, which is why the delete above
                 ' has to run first.
                 If createNewSdf Then
-                    Dim eng As SqlCeEngine = New SqlCeEngine(strConn)
-                    eng.CreateDatabase()
+                    Using eng As SqlCeEngine = New SqlCeEngine(strConn)
+                        eng.CreateDatabase()
+                    End Using
                 End If
                 ' SDF-Datei öffnen
-                Dim SdfConn As SqlCeConnection = New SqlCeConnection(strConn)
+                SdfConn = New SqlCeConnection(strConn)
                 ' RetDbConn is set only after Open succeeded, so on error the caller's variable
                 ' keeps its old value.
                 SdfConn.Open()
@@ -591,6 +592,7 @@ Public Class ISHDBConnTools
 
             Catch ex As Exception
                 getSdfConnection = ex
+                If SdfConn IsNot Nothing Then SdfConn.Dispose()
 
             End Try
         End If
@@ -607,13 +609,14 @@ Public Class ISHDBConnTools
     Private Shared Function getMdbConnection(ByVal MdbFullFileName As String, ByRef RetDbConn As OleDbConnection) As Exception
 
         ' Mit Mdb-Container-DB verbinden
+        Dim MdbConn As OleDbConnection = Nothing
         Try
             ' A missing file gives an exception of its own with the path instead of a provider
             ' error.
             If My.Computer.FileSystem.FileExists(MdbFullFileName) Then
                 ' Connection-Objekt erzeugen
                 ' Provider: Microsoft.Jet.OLEDB.4.0
-                Dim MdbConn As OleDbConnection = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;data source=" & MdbFullFileName)
+                MdbConn = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;data source=" & MdbFullFileName)
 
                 ' DB öffnen
                 MdbConn.Open()
@@ -629,6 +632,7 @@ Public Class ISHDBConnTools
 
         Catch ex As Exception
             getMdbConnection = ex
+            If MdbConn IsNot Nothing Then MdbConn.Dispose()
 
         End Try
 
@@ -706,11 +710,11 @@ Public Class ISHDBConnTools
         If ConnectionString IsNot Nothing AndAlso ConnectionString.Trim.Length > 0 Then
             Try
                 Dim RetConn As New ISHDBObject(ConnectionString)
-                ' The connection is opened only as a test and closed again before it is returned.
-                ' A new ISHDBObject is made on every call.
+                ' The connection is opened as a test and stays open only when OpenConnection is
+                ' True. A new ISHDBObject is made on every call.
                 RetConn.Open()
                 If RetConn.State = ConnectionState.Open Then
-                    RetConn.Close()
+                    If Not OpenConnection Then RetConn.Close()
                 Else
                     MessageAdd("Error open Db-connection ('" & ConnectionString & "')", "TORTERIO.TORTERIOTools.ISHDBConnTools.getConnection", Nothing, MsgTypes.SystemError)
                     ' A connection that did not reach the Open state is released, and Nothing is

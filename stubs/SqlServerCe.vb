@@ -7,6 +7,7 @@ Imports System.IO
 Namespace System.Data.SqlServerCe
 
     Public Class SqlCeEngine
+        Implements IDisposable
 
         Private ReadOnly pConnectionString As String
 
@@ -21,6 +22,12 @@ Namespace System.Data.SqlServerCe
             Dim FileName As String = Stubs.SQLiteFileConnection.DataSource(pConnectionString)
             If File.Exists(FileName) Then Throw New IOException("The database file '" & FileName & "' already exists.")
             SQLiteConnection.CreateFile(FileName)
+        End Sub
+
+        ''' <summary>
+        ''' Holds nothing to release here.
+        ''' </summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
     End Class

@@ -114,10 +114,12 @@ Public Class ISHDBConnToolsTests
     End Sub
 
     <Fact>
-    Public Sub getConnection_HandsBackATestedClosedConnection()
+    Public Sub getConnection_HandsBackATestedConnectionInTheAskedState()
         Dim Db As String = MakePeopleDb(Path.Combine(NewFolder(), "a.sqlite"))
         Dim Conn As ISHDBObject = ISHDBConnTools.getConnection(ISHDBConnTools.getConnectionStringSQLite(Db), True)
-        Assert.Equal(ConnectionState.Closed, Conn.State)
+        Assert.Equal(ConnectionState.Open, Conn.State)
+        Conn.myFinalize()
+        Assert.Equal(ConnectionState.Closed, ISHDBConnTools.getConnection(ISHDBConnTools.getConnectionStringSQLite(Db), False).State)
     End Sub
 
     <Fact>

@@ -904,48 +904,48 @@ Public Class ISHDBConnTools
 
                         ' SQL-String erzeugen: "CREATE TABLE [tablename2] ([Field1] CHAR(64) NOT NULL);"
                         Dim sql As String = "CREATE TABLE [" & TableName & "] ("
-                        Dim isFistColumn As Boolean = True
+                        Dim isFirstColumn As Boolean = True
                         ' Every element of TableCols must be an SQLiteColumn. Any other element
                         ' raises a cast error that is caught below and makes the result False.
-                        For Each Cole As SQLiteColumn In TableCols
-                            If Not isFistColumn Then
+                        For Each Col As SQLiteColumn In TableCols
+                            If Not isFirstColumn Then
                                 sql &= ", "
                             Else
-                                isFistColumn = False
+                                isFirstColumn = False
                             End If
-                            If Not Cole.ColType = DbType.String Then
+                            If Not Col.ColType = DbType.String Then
                                 ' The DbType name is written as the SQLite type, and SQLite picks
                                 ' the column affinity from that text. "Int32" and "Int64" contain
                                 ' INT and get integer affinity, and "Double" gets real. "Decimal",
                                 ' "Boolean", "DateTime" and even "AnsiString" get numeric
                                 ' affinity, because only DbType.String is mapped to CHAR and so to
                                 ' text affinity.
-                                sql &= "[" & Cole.ColName & "] " & Cole.ColType.ToString
+                                sql &= "[" & Col.ColName & "] " & Col.ColType.ToString
                             Else
-                                sql &= "[" & Cole.ColName & "] " & "CHAR"
+                                sql &= "[" & Col.ColName & "] " & "CHAR"
                             End If
 
                             ' Numerische Felder mit Precision und Scale versehen
-                            If Cole.ColSize > 0 AndAlso Cole.ColNumericPrecision > 0 Then
+                            If Col.ColSize > 0 AndAlso Col.ColNumericPrecision > 0 Then
                                 ' Precision is used only together with a positive size. Size 10
                                 ' with precision 2 gives "Decimal(10, 2)", and size 64 alone gives
                                 ' "CHAR(64)". Any size of 0 or less, like the default -1, adds no
                                 ' parentheses, and precision is then ignored.
-                                sql &= "(" & Cole.ColSize.ToString & ", " & Cole.ColNumericPrecision & ")"
+                                sql &= "(" & Col.ColSize.ToString & ", " & Col.ColNumericPrecision & ")"
 
                                 ' Alle anderen SiZe ist in (...)
-                            ElseIf Cole.ColSize > 0 Then
-                                sql &= "(" & Cole.ColSize.ToString & ")"
+                            ElseIf Col.ColSize > 0 Then
+                                sql &= "(" & Col.ColSize.ToString & ")"
 
                             End If
 
                             ' NOT NULL ?
-                            If Cole.ColAllowDbNull = False Then
+                            If Col.ColAllowDbNull = False Then
                                 sql &= " NOT NULL"
                             End If
 
                             ' Primary Key ?
-                            If Cole.ColIsPrimaryKey = True Then
+                            If Col.ColIsPrimaryKey = True Then
                                 ' PRIMARY KEY is written per column, so SQLite rejects the
                                 ' statement when more than one column carries it. The type text is
                                 ' never exactly INTEGER, so the key column does not become an
